@@ -10,8 +10,8 @@ Imports System.Security.Cryptography
 Partial Public Class TrayManager
 
 
-    <runtime.interopservices.dllimport("kernel32.dll", entrypoint:="IsWow64Process", setlasterror:=True, callingconvention:=runtime.interopservices.callingconvention.ThisCall)> _
-    Public Shared Function IsWow64Process(ByVal hProcess As Long, ByRef Wow64Process As Boolean) As Long
+    <runtime.interopservices.dllimport("kernel32.dll", entrypoint:="IsWow64Process", setlasterror:=True, callingconvention:=runtime.interopservices.callingconvention.StdCall)> _
+    Public Shared Function IsWow64Process(ByVal hProcess As IntPtr, ByRef Wow64Process As Boolean) As Boolean
     End Function
 
 
@@ -96,8 +96,8 @@ Partial Public Class TrayManager
         If RegPath.StartsWith("SOFTWARE\OBSAZA\OmniStore\Product".ToUpper(Globalization.CultureInfo.InvariantCulture)) Then
         Else
             ' Paths outside the shared Product subtree are redirected to the current product's own
-            ' subtree.
-            RegPath = GetRealProductCurrentUserRegPath(RegPath)
+            ' subtree; the rewrite comes back lowercased, so it is uppercased again.
+            RegPath = GetRealProductCurrentUserRegPath(RegPath).ToUpper(Globalization.CultureInfo.InvariantCulture)
         End If
         Dim tKey As RegistryKey = Nothing
         Try
@@ -355,7 +355,9 @@ Partial Public Class TrayManager
     Public Property HadRunRunTrayManager() As Boolean
         Get
             Dim tValue As String
-            tValue = OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore").GetValue("HRTM", "0")
+            Using tKey As RegistryKey = OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore")
+                tValue = tKey.GetValue("HRTM", "0")
+            End Using
             If tValue = "0" Then
                 Return False
             Else
@@ -363,11 +365,13 @@ Partial Public Class TrayManager
             End If
         End Get
         Set(ByVal value As Boolean)
-            If value = True Then
-                OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore", True).SetValue("HRTM", "1")
-            Else
-                OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore", True).SetValue("HRTM", "0")
-            End If
+            Using tKey As RegistryKey = OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore", True)
+                If value = True Then
+                    tKey.SetValue("HRTM", "1")
+                Else
+                    tKey.SetValue("HRTM", "0")
+                End If
+            End Using
         End Set
     End Property
 

@@ -56,6 +56,12 @@ Public Class ProductTests
         SetMachineValue("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion", "ProgramFilesDir (x86)", "C:\Program Files (x86)")
         Assert.True(New Global.TrayManager.TrayManager().System_OSPlatformIsX64)
         Assert.Equal("C:\Wow", New Global.TrayManager.TrayManager().OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\YoStore").GetValue("PATH"))
+        ' Once the product is loaded, a path moved into its subtree is read in the same form
+        InstallAcme("SOFTWARE\Wow6432Node", "C:\Program Files\Acme")
+        SetMachineValue("SOFTWARE\Wow6432Node\OBSAZA\OmniStore\Acme", "PATH", "C:\Wow\Acme")
+        Dim tManager As New Global.TrayManager.TrayManager
+        tManager.OpenCurrentUserReg("SOFTWARE\OBSAZA\OmniStore\YoStore")
+        Assert.Equal("C:\Wow\Acme", tManager.OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\YoStore").GetValue("PATH"))
     End Sub
 
     ' Once the product's details are loaded, a YoStore path and a path with no product part both
