@@ -325,7 +325,7 @@ Partial Public Class TrayManager
                     uw.AddShowNotifyIconAppName(My.Application.CommandLineArgs(i).Trim)
                 End If
             Next
-            uw.DoStuff()
+            uw.ShowNotifyIcons()
         Catch ex As Exception
         End Try
 

@@ -68,7 +68,7 @@ Namespace TrayManagerC
             ShowNotifyIconAppNames.Add(AppName)
         End Sub
 
-        Public Sub DoStuff()
+        Public Sub ShowNotifyIcons()
             Tray = CType(New TrayNotify, ITrayNotify)
             Tray.RegisterCallback(Me)
         End Sub
