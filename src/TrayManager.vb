@@ -171,7 +171,6 @@ Partial Public Class TrayManager
     ''' defaults.
     ''' </summary>
     Private Sub GetWorkIDInfo()
-        Dim tResult As String = ""
         Dim tRegKeys() As String
         Dim tRegKey As String = ""
         Dim RegPath As String
@@ -241,9 +240,8 @@ Partial Public Class TrayManager
             End If
         End If
         RegPath = GetRealProductCurrentUserRegPath(RegPath)
-        Dim tKey As RegistryKey = Registry.CurrentUser.CreateSubKey(RegPath, _
+        Return Registry.CurrentUser.CreateSubKey(RegPath, _
         Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-        Return tKey
     End Function
 
     ''' <summary>
@@ -318,7 +316,6 @@ Partial Public Class TrayManager
     Private Sub TrayManager_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim uw As New TrayManagerC.UnmanagedWrapper
         Try
-            Dim tList As New ArrayList
             Dim i As Integer
             For i = 0 To My.Application.CommandLineArgs.Count - 1
                 If String.IsNullOrEmpty(My.Application.CommandLineArgs(i).Trim) = False Then
