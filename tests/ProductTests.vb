@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Imports Xunit
 
-' Jobs 2 to 4: the product found from HKLM, its details, and HRTM in its HKCU key
+' The product found from HKLM, its details, and HRTM in its HKCU key
 Public Class ProductTests
     Inherits RegistryTest
 

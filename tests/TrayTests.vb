@@ -2,7 +2,7 @@ Imports System.Diagnostics
 Imports System.IO
 Imports Xunit
 
-' Job 1: the built TrayManager.exe, started as its product starts it, against the tray's stand-in
+' The built TrayManager.exe, started as its product starts it, against the tray's stand-in
 Public Class TrayTests
     Inherits RegistryTest
 
